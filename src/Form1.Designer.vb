@@ -36,7 +36,7 @@ Partial Class Form1
         Me.TextBoxAddressesInclude = New System.Windows.Forms.TextBox()
         Me.ButtonSelectIncludeFile = New System.Windows.Forms.Button()
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
-        Me.SerialPortProgram = New System.IO.Ports.SerialPort(Me.components)
+        Me.SerialPortProgram = New DataFlashProgram.PolledSerialPort(Me.components)
         Me.ButtonRDID = New System.Windows.Forms.Button()
         Me.TextBox1 = New System.Windows.Forms.TextBox()
         Me.CheckBoxValidate = New System.Windows.Forms.CheckBox()
@@ -397,7 +397,7 @@ Partial Class Form1
     Friend WithEvents TextBoxAddressesInclude As System.Windows.Forms.TextBox
     Friend WithEvents ButtonSelectIncludeFile As System.Windows.Forms.Button
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
-    Friend WithEvents SerialPortProgram As System.IO.Ports.SerialPort
+    Friend WithEvents SerialPortProgram As DataFlashProgram.PolledSerialPort
     Friend WithEvents ButtonRDID As System.Windows.Forms.Button
     Friend WithEvents TextBox1 As System.Windows.Forms.TextBox
     Friend WithEvents CheckBoxValidate As System.Windows.Forms.CheckBox
