@@ -924,6 +924,9 @@ Public Class Form1
     End Sub
 
     Private Sub ComboBoxBaudrate_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBoxBaudrate.SelectedIndexChanged
+        ' The designer's text selects "115200" before Form1_Load restores the saved rate, and that
+        ' selection must not overwrite it.
+        If Not Me.Created Then Exit Sub
         Dim BAUD As String = Me.ComboBoxBaudrate.SelectedItem
         With My.Settings
             Dim NumBaud As Integer = .BaudRate
