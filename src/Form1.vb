@@ -958,6 +958,9 @@ Public Class Form1
     ''' Invoke helpers.
     ''' </summary>
     Private Sub ErrorHandler(ByVal ex As System.Exception)
+        ' Cancel aborts the worker thread, and Abort waits while that thread is in a Catch block,
+        ' so the abort is not reported as an error.
+        If TypeOf ex Is ThreadAbortException Then Return
         MessageBox.Show(ex.Message)
         If Me.SerialPortProgram.IsOpen Then SerialPortProgram.Close()
         EnableControls(True)
