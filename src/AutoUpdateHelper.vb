@@ -36,7 +36,12 @@ Public Class AutoUpdateHelper
     Private Shared Sub OfferUpdate(ByVal Update As XElement)
         If Update Is Nothing Then Exit Sub
         If MessageBox.Show("Version " & Update.<version>.Value & " is available." & vbNewLine & "Open its download page?", "Update", MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then
-            Process.Start(Update.<url>.Value)
+            Try
+                Process.Start(Update.<url>.Value)
+            Catch ex As Exception
+                ' Without a browser the address is shown instead, so the program keeps running.
+                MessageBox.Show(ex.Message & vbNewLine & Update.<url>.Value, "Update")
+            End Try
         End If
     End Sub
 End Class
