@@ -48,7 +48,7 @@ Partial Class Form1
         Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
         Me.ToolStripStatusLabelFileInfo = New System.Windows.Forms.ToolStripStatusLabel()
         Me.ToolStripStatusLabel1 = New System.Windows.Forms.ToolStripStatusLabel()
-        Me.TimerTimeout = New System.Windows.Forms.Timer(Me.components)
+        Me.TimerTimeout = New DataFlashProgram.ThreadedTimer(Me.components)
         Me.TimerTransferSpeed = New System.Windows.Forms.Timer(Me.components)
         Me.ButtonOpenFileList = New System.Windows.Forms.Button()
         Me.ButtonSaveFileList = New System.Windows.Forms.Button()
@@ -409,7 +409,7 @@ Partial Class Form1
     Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
     Friend WithEvents ToolStripStatusLabel1 As System.Windows.Forms.ToolStripStatusLabel
     Friend WithEvents ToolStripStatusLabelFileInfo As System.Windows.Forms.ToolStripStatusLabel
-    Friend WithEvents TimerTimeout As System.Windows.Forms.Timer
+    Friend WithEvents TimerTimeout As DataFlashProgram.ThreadedTimer
     Friend WithEvents TimerTransferSpeed As System.Windows.Forms.Timer
     Friend WithEvents ButtonOpenFileList As System.Windows.Forms.Button
     Friend WithEvents ButtonSaveFileList As System.Windows.Forms.Button
