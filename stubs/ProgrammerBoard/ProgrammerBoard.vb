@@ -22,6 +22,7 @@ Module ProgrammerBoard
         If Flash.Length <> FlashSize Then EraseRange(0, FlashSize)
         PortIn = New FileStream(Args(0), FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1)
         PortOut = New FileStream(Args(0), FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+        Console.WriteLine("Programmer board ready on " & Args(0))
 
         Dim CommandMode As Boolean = False
         Do

@@ -12,15 +12,19 @@ Module UpdateServer
         Listener.Start()
         Do
             Using Client As TcpClient = Listener.AcceptTcpClient()
-                Dim Stream As NetworkStream = Client.GetStream()
-                Dim Reader As New StreamReader(Stream, Encoding.ASCII)
-                ' The request line and headers end at a blank line.
-                Do Until String.IsNullOrEmpty(Reader.ReadLine())
-                Loop
-                Dim Body() As Byte = File.ReadAllBytes(Args(1))
-                Dim Header() As Byte = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf & "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-                Stream.Write(Header, 0, Header.Length)
-                Stream.Write(Body, 0, Body.Length)
+                Try
+                    Dim Stream As NetworkStream = Client.GetStream()
+                    Dim Reader As New StreamReader(Stream, Encoding.ASCII)
+                    ' The request line and headers end at a blank line.
+                    Do Until String.IsNullOrEmpty(Reader.ReadLine())
+                    Loop
+                    Dim Body() As Byte = File.ReadAllBytes(Args(1))
+                    Dim Header() As Byte = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf & "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                    Stream.Write(Header, 0, Header.Length)
+                    Stream.Write(Body, 0, Body.Length)
+                Catch ex As IOException
+                    ' The client hung up early; the next one is served as usual.
+                End Try
             End Using
         Loop
     End Sub
