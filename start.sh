@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds and starts the SPI DataFlash Programmer under Mono with its stand-ins from stubs/: the
 # update server, the serial cable (two pseudo-terminals from socat, the program's end linked as
-# $PORT) and the programmer board, whose flash is kept in $FLASH. They stop when the program exits.
+# $PORT, which socat removes again) and the programmer board, whose flash is kept in $FLASH. They
+# stop when the program exits.
 set -e
 cd "$(dirname "$0")"
 PORT=${PORT:-/dev/ttyUSB0}
@@ -12,7 +13,7 @@ done
 gcc -shared -fPIC -o stubs/ptyfix.so stubs/ptyfix.c -ldl
 
 Cable=$(mktemp -d)
-trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$Cable" "$PORT"' EXIT
+trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$Cable"' EXIT
 mono stubs/UpdateServer/bin/Debug/net48/UpdateServer.exe 8077 "${UPDATE_XML:-stubs/updates.xml}" &
 socat pty,link="$PORT",raw,echo=0 pty,link="$Cable/board",raw,echo=0 &
 until [ -e "$PORT" ] && [ -e "$Cable/board" ]; do sleep 0.1; done
