@@ -73,18 +73,22 @@ Module FormDriver
     End Function
 
     ''' <summary>
-    ''' Clicks the button and answers the dialog that it opens: the answer is typed into the
-    ''' dialog's focused box over what it holds (unless it is ""), then Enter is pressed. A dialog still open after
-    ''' that is escaped, so that the test goes on to fail instead of hanging.
+    ''' Clicks the button and answers the dialog that it opens, once that is the active window: the
+    ''' answer is typed into the dialog's focused box over what it holds (unless it is ""), then
+    ''' Enter is pressed. A dialog still open after some seconds is escaped, so that the test goes on
+    ''' to fail instead of hanging.
     ''' </summary>
     Friend Sub ClickAndAnswer(ByVal Button As Button, ByVal Answer As String)
-        Dim Keys As New Timer With {.Interval = 700}
+        Dim Keys As New Timer With {.Interval = 500}
+        Dim Ticks As Integer = 0
         Dim Stage As Integer = 0
         AddHandler Keys.Tick, Sub()
+                                  Ticks += 1
+                                  If Ticks > 20 Then SendKeys.Send("{ESC}")
+                                  If Form.ActiveForm Is Nothing OrElse TypeOf Form.ActiveForm Is Form1 Then Exit Sub
                                   Stage += 1
                                   If Stage = 1 AndAlso Answer <> "" Then SendKeys.Send("{END}+{HOME}" & Answer)
                                   If Stage = 2 Then SendKeys.Send("{ENTER}")
-                                  If Stage > 5 Then SendKeys.Send("{ESC}")
                               End Sub
         Keys.Start()
         Button.PerformClick()
