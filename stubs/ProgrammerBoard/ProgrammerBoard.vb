@@ -46,8 +46,7 @@ Module ProgrammerBoard
                     EraseRange(0, FlashSize)
                     Send(New Byte() {Ready})
                 Case 3
-                    Dim Address As Integer = ReadAddress(2)
-                    ProgramPage(Address, ReadBytes(PageSize))
+                    ProgramPage(ReadAddress(2), ReadBytes(PageSize))
                     Send(New Byte() {Ready})
                 Case 4
                     Send(ReadFlash(ReadAddress(2), PageSize))
