@@ -51,12 +51,20 @@ Public Class ProgrammerTests
         Return Data.Skip(Start).Take(Count)
     End Function
 
-    Private Shared Function Program(ByVal SkipErase As Boolean, ByVal ParamArray FileNames() As String) As Form1
+    ''' <summary>
+    ''' Adds the files, picks an include file and clicks Program; the run goes on in the background.
+    ''' </summary>
+    Private Shared Function StartProgram(ByVal SkipErase As Boolean, ByVal ParamArray FileNames() As String) As Form1
         Dim Form As Form1 = ShowForm()
         AddFiles(Form, FileNames)
         Form.TextBoxAddressesInclude.Text = Path.Combine(NewFolder(), "flash.inc")
         Form.CheckBoxSkipErase.Checked = SkipErase
         Form.ButtonProgram.PerformClick()
+        Return Form
+    End Function
+
+    Private Shared Function Program(ByVal SkipErase As Boolean, ByVal ParamArray FileNames() As String) As Form1
+        Dim Form As Form1 = StartProgram(SkipErase, FileNames)
         WaitFor(Function() Form.ButtonProgram.Text = "Program")
         Return Form
     End Function
@@ -99,10 +107,7 @@ Public Class ProgrammerTests
     <Fact>
     Public Sub CancelStopsTheProgramAndClosesThePort()
         Using Board As New Cable()
-            Dim Form As Form1 = ShowForm()
-            AddFiles(Form, MakeFile(Path.Combine(NewFolder(), "big.bin"), 4000000))
-            Form.TextBoxAddressesInclude.Text = Path.Combine(NewFolder(), "flash.inc")
-            Form.ButtonProgram.PerformClick()
+            Dim Form As Form1 = StartProgram(False, MakeFile(Path.Combine(NewFolder(), "big.bin"), 4000000))
             WaitFor(Function() Form.ToolStripStatusLabel1.Text.Contains("writing page"))
 
             Form.ButtonProgram.PerformClick()
