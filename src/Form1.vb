@@ -16,7 +16,7 @@ Public Class Form1
     ''' <summary>
     ''' This selects how SerialReceive reads incoming data. 1 means one answer byte is expected. 2
     ''' means the handshake succeeded, or an 81-byte info block is expected. 3 means a 256-byte page
-    ''' read-back is expected.
+    ''' read-back is expected, and 4 that it has been read.
     ''' </summary>
     Private ProgramStatus As Byte = 0
 
@@ -541,6 +541,11 @@ Public Class Form1
         SerialPortProgram.Write(PageData, 0, 256)
 
         If CheckBoxValidate.Checked Then
+            ' The page's own answer is awaited first, so that it is not read as the first byte of
+            ' the read-back.
+            TimerTimeout.Start()
+            SerialWaitForAnswer.WaitOne()
+            If OperationFailed Then Exit Sub
             SetStatus(ToolStripStatusLabel1, " Validating...")
             ProgramStatus = 3
 
@@ -603,6 +608,7 @@ Public Class Form1
             Case 3 'Read Validate
                 SerialPortProgram.Read(ReadBuffer, 0, 256)
                 SerialPortProgram.ReceivedBytesThreshold = 1
+                ProgramStatus = 4
                 SerialWaitForAnswer.Set()
         End Select
     End Sub

@@ -105,6 +105,24 @@ Public Class ProgrammerTests
     End Sub
 
     <Fact>
+    Public Sub ValidateReadsEachPageBackAfterItIsWritten()
+        Using Board As New Cable()
+            Dim Raw As String = MakeFile(Path.Combine(NewFolder(), "raw.bin"), 300)
+            Dim Form As Form1 = ShowForm()
+            Form.CheckBoxValidate.Checked = True
+            AddFiles(Form, Raw)
+
+            Form.TextBoxAddressesInclude.Text = Path.Combine(NewFolder(), "flash.inc")
+            Form.ButtonProgram.PerformClick()
+            WaitFor(Function() Form.ButtonProgram.Text = "Program")
+
+            Assert.Equal("", Form.ToolStripStatusLabel1.Text)
+            Assert.Equal(File.ReadAllBytes(Raw), Range(Board.Flash(), 0, 300))
+            Form.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelStopsTheProgramAndClosesThePort()
         Using Board As New Cable()
             Dim Form As Form1 = StartProgram(False, MakeFile(Path.Combine(NewFolder(), "big.bin"), 4000000))
