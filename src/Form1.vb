@@ -845,11 +845,9 @@ Public Class Form1
                 Dim FileListFileStream As New FileStream(SaveFileDialogFileList.FileName, FileMode.Create, FileAccess.Write)
                 Dim FileListStreamWriter As New StreamWriter(FileListFileStream)
                 For Each FileNode As TreeNode In Me.TreeViewFiles.Nodes
-                    ' Only checked entries are written. Non-image files are added unchecked, so
-                    ' they are left out unless ticked.
-                    If FileNode.Checked Then
-                        FileListStreamWriter.WriteLine(MakeRelativePath(Path.GetDirectoryName(SaveFileDialogFileList.FileName) & Path.DirectorySeparatorChar, CType(FileNode.Tag, String)).TrimEnd(Path.DirectorySeparatorChar))
-                    End If
+                    ' Every entry is written, ticked or not: the tick only picks images for
+                    ' conversion.
+                    FileListStreamWriter.WriteLine(MakeRelativePath(Path.GetDirectoryName(SaveFileDialogFileList.FileName) & Path.DirectorySeparatorChar, CType(FileNode.Tag, String)).TrimEnd(Path.DirectorySeparatorChar))
                 Next
                 FileListStreamWriter.Close()
             Catch ex As Exception

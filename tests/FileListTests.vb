@@ -91,8 +91,6 @@ Public Class FileListTests
         Dim ListFile As String = Path.Combine(Folder, "list.txt")
         Dim Form As Form1 = ShowForm()
         AddFiles(Form, Data, Logo)
-        ' Only ticked files are saved.
-        Form.TreeViewFiles.Nodes(0).Checked = True
 
         ClickAndAnswer(Form.ButtonSaveFileList, ListFile)
         Assert.Equal({"data.bin", "my pics/logo.png"}, File.ReadAllLines(ListFile))
