@@ -519,9 +519,13 @@ Public Class Form1
     Private Sub BulkEraseProcess()
         TimerTimeout.Start()
 
+        ' The first wait takes the signal that OpenConnection leaves pending, so the second waits
+        ' for the erase's answer under the time-out. Its signal is set again for CloseConnection.
+        SerialWaitForAnswer.WaitOne()
         SetStatus(ToolStripStatusLabel1, "Erasing...")
         SerialPortProgram.Write(New Byte() {2}, 0, 1)
         SerialWaitForAnswer.WaitOne()
+        SerialWaitForAnswer.Set()
         If OperationFailed Then Exit Sub
         TimerTimeout.Stop()
     End Sub
