@@ -350,6 +350,7 @@ Public Class Form1
     End Sub
 
     Private Sub WriteFileData(Optional ByVal OutputFileName As String = "")
+        Dim FileBuffer As BinaryWriter = Nothing
         Try
             ' The include file is created or truncated on every run, including when the output
             ' goes to a .bin file. Its constants then match the offsets in that .bin.
@@ -361,7 +362,6 @@ Public Class Form1
 
             Dim BufferStream As FileStream
             Dim FileData() As Byte = Nothing
-            Dim FileBuffer As BinaryWriter = Nothing
             Dim OutputFileStream As FileStream = Nothing
 
             If OutputFileName <> "" Then
@@ -485,6 +485,9 @@ Public Class Form1
             IncludeStream.Close()
 
         Catch ex As Exception
+            ' A file that can't be read would otherwise leave both files open and locked.
+            If IncludeStream IsNot Nothing Then IncludeStream.Close()
+            If FileBuffer IsNot Nothing Then FileBuffer.Close()
             ErrorHandler(ex)
         End Try
     End Sub
