@@ -52,19 +52,21 @@ Public Class ProgrammerTests
     End Function
 
     ''' <summary>
-    ''' Adds the files, picks an include file and clicks Program; the run goes on in the background.
+    ''' Adds the files, picks an include file and the two options, and clicks Program; the run goes
+    ''' on in the background.
     ''' </summary>
-    Private Shared Function StartProgram(ByVal SkipErase As Boolean, ByVal ParamArray FileNames() As String) As Form1
+    Private Shared Function StartProgram(ByVal SkipErase As Boolean, ByVal Validate As Boolean, ByVal ParamArray FileNames() As String) As Form1
         Dim Form As Form1 = ShowForm()
         AddFiles(Form, FileNames)
         Form.TextBoxAddressesInclude.Text = Path.Combine(NewFolder(), "flash.inc")
         Form.CheckBoxSkipErase.Checked = SkipErase
+        Form.CheckBoxValidate.Checked = Validate
         Form.ButtonProgram.PerformClick()
         Return Form
     End Function
 
-    Private Shared Function Program(ByVal SkipErase As Boolean, ByVal ParamArray FileNames() As String) As Form1
-        Dim Form As Form1 = StartProgram(SkipErase, FileNames)
+    Private Shared Function Program(ByVal SkipErase As Boolean, ByVal Validate As Boolean, ByVal ParamArray FileNames() As String) As Form1
+        Dim Form As Form1 = StartProgram(SkipErase, Validate, FileNames)
         WaitFor(Function() Form.ButtonProgram.Text = "Program")
         Return Form
     End Function
@@ -76,7 +78,7 @@ Public Class ProgrammerTests
             Dim Picture As String = MakePng(Path.Combine(Folder, "pic.png"), 2, Color.Red, Color.Blue)
             Dim Raw As String = MakeFile(Path.Combine(Folder, "raw.bin"), 70000)
 
-            Dim Form As Form1 = Program(False, Picture, Raw)
+            Dim Form As Form1 = Program(False, False, Picture, Raw)
 
             Assert.Contains("Const Flash_raw_bin = 4", File.ReadAllLines(Form.TextBoxAddressesInclude.Text))
             Dim Flash() As Byte = Board.Flash()
@@ -96,7 +98,7 @@ Public Class ProgrammerTests
         Using Board As New Cable()
             Dim Raw As String = MakeFile(Path.Combine(NewFolder(), "raw.bin"), 300)
 
-            Program(True, Raw).Close()
+            Program(True, False, Raw).Close()
 
             Dim Flash() As Byte = Board.Flash()
             Assert.Equal(File.ReadAllBytes(Raw).Select(Function(B) B And Cable.Used), Range(Flash, 0, 300))
@@ -108,13 +110,8 @@ Public Class ProgrammerTests
     Public Sub ValidateReadsEachPageBackAfterItIsWritten()
         Using Board As New Cable()
             Dim Raw As String = MakeFile(Path.Combine(NewFolder(), "raw.bin"), 300)
-            Dim Form As Form1 = ShowForm()
-            Form.CheckBoxValidate.Checked = True
-            AddFiles(Form, Raw)
 
-            Form.TextBoxAddressesInclude.Text = Path.Combine(NewFolder(), "flash.inc")
-            Form.ButtonProgram.PerformClick()
-            WaitFor(Function() Form.ButtonProgram.Text = "Program")
+            Dim Form As Form1 = Program(False, True, Raw)
 
             Assert.Equal("", Form.ToolStripStatusLabel1.Text)
             Assert.Equal(File.ReadAllBytes(Raw), Range(Board.Flash(), 0, 300))
@@ -125,7 +122,7 @@ Public Class ProgrammerTests
     <Fact>
     Public Sub CancelStopsTheProgramAndClosesThePort()
         Using Board As New Cable()
-            Dim Form As Form1 = StartProgram(False, MakeFile(Path.Combine(NewFolder(), "big.bin"), 4000000))
+            Dim Form As Form1 = StartProgram(False, False, MakeFile(Path.Combine(NewFolder(), "big.bin"), 4000000))
             WaitFor(Function() Form.ToolStripStatusLabel1.Text.Contains("writing page"))
 
             Form.ButtonProgram.PerformClick()
