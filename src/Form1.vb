@@ -56,7 +56,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSelectIncludeFile.Click
+    Private Sub ButtonSelectIncludeFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSelectIncludeFile.Click
         If SaveFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             TextBoxAddressesInclude.Text = SaveFileDialog1.FileName
         End If
