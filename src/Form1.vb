@@ -570,7 +570,6 @@ Public Class Form1
             TimerTimeout.Stop()
 
             If Not Enumerable.SequenceEqual(ReadBuffer, PageData) Then
-                Dim X As String = ""
                 Dim Y As Byte = 0
                 Do
                     If ReadBuffer(Y) <> PageData(Y) Then
