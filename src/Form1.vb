@@ -619,7 +619,7 @@ Public Class Form1
         End Select
     End Sub
 
-    Private Function ConvertToBin(ByVal ImageFileName As String, Optional ByRef Width As Integer = Nothing, Optional ByRef Height As UInteger = Nothing) As Byte()
+    Private Function ConvertToBin(ByVal ImageFileName As String, Optional ByRef Width As Integer = Nothing, Optional ByRef Height As Integer = Nothing) As Byte()
         Dim SourceImage As Bitmap = Bitmap.FromFile(ImageFileName)
         Width = SourceImage.Width
         Height = SourceImage.Height
